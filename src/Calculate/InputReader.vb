@@ -77,7 +77,7 @@ Namespace Calculate
                 ' .. Tokenize and parse
                 input_scanner = New WordScanner(s, 0)
                 ' A ParseException at position 0 is reported as an invalid command, and one at any
-                ' other position as an invalid expression.
+                ' other position as an invalid expression. Any other exception prints its message.
                 Try
                     ' .. Try parsing command
                     If TypeOf input_scanner.Lookahead Is CommandToken Then
@@ -120,6 +120,9 @@ Namespace Calculate
                                 "Enter ':help' for information about valid statements.", _
                             79, 0)
                     End If
+                Catch e As Exception
+                    ' .. Unknown variable or function, or failing arithmetic
+                    WrapTextOut(e.Message, 79, 0)
                 End Try
             Loop
         End Sub

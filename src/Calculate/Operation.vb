@@ -98,9 +98,9 @@ Namespace Calculate
                     ' x ? n is the n-th root, for example 27 ? 3 = 27 ^ (1/3) = 3.
                     Return values(0) ^ (1 / values(1))
                 Case BitShiftLeft
-                    Return values(0) << values(1)
+                    Return Expressions.Values.op_LeftShift(values(0), values(1))
                 Case BitShiftRight
-                    Return values(0) >> values(1)
+                    Return Expressions.Values.op_RightShift(values(0), values(1))
 
                 Case PositiveSign
                     Return values(0)

@@ -159,30 +159,30 @@ Partial Public NotInheritable Class Command
     scanner.Match(Of CommandToken)()
 
     Try
-      If Not TypeOf scanner.Lookahead Is FunctionToken Then
+      If Not TypeOf scanner.Lookahead Is Parser.FunctionToken Then
         ' Position 0 marks an error in the header. The handler below then adds a pointer to ':help
         ' def'.
         Throw New ParseException(0, "Function name missing.")
       End If
-      Dim name As String = DirectCast(scanner.Lookahead, FunctionToken).Function
-      scanner.Match(Of FunctionToken)()
+      Dim name As String = DirectCast(scanner.Lookahead, Parser.FunctionToken).Function
+      scanner.Match(Of Parser.FunctionToken)()
       If Not scanner.Match(Of OpenBraceToken)() Then
         Throw New ParseException(0, "Opening bracket missing.")
       End If
       Dim parameters As New List(Of String)
-      If Not TypeOf scanner.Lookahead Is VariableToken Then
+      If Not TypeOf scanner.Lookahead Is Parser.VariableToken Then
         Throw New ParseException(0, "At least one parameter needed.")
       End If
-      parameters.Add(DirectCast(scanner.Lookahead, VariableToken).Variable)
-      scanner.Match(Of VariableToken)()
+      parameters.Add(DirectCast(scanner.Lookahead, Parser.VariableToken).Variable)
+      scanner.Match(Of Parser.VariableToken)()
       ' Parameters are comma-separated. A comma that is not followed by a parameter is rejected.
       While TypeOf scanner.Lookahead Is CommaToken
         scanner.Match(Of CommaToken)()
-        If Not TypeOf scanner.Lookahead Is VariableToken Then
+        If Not TypeOf scanner.Lookahead Is Parser.VariableToken Then
           Throw New ParseException(0, "Unexpected comma or missing parameter.")
         End If
-        parameters.Add(DirectCast(scanner.Lookahead, VariableToken).Variable)
-        scanner.Match(Of VariableToken)()
+        parameters.Add(DirectCast(scanner.Lookahead, Parser.VariableToken).Variable)
+        scanner.Match(Of Parser.VariableToken)()
       End While
       If Not scanner.Match(Of CloseBraceToken)() Then
         Throw New ParseException(0, "Closing bracket missing.")
@@ -214,15 +214,15 @@ Partial Public NotInheritable Class Command
       ' Each name is deleted as soon as it is read, so names before a syntax error are already
       ' removed. Unknown names are reported and the loop continues.
       While True
-        If TypeOf scanner.Lookahead Is VariableToken Then
-          Dim variable As String = DirectCast(scanner.Lookahead, VariableToken).Variable
+        If TypeOf scanner.Lookahead Is Parser.VariableToken Then
+          Dim variable As String = DirectCast(scanner.Lookahead, Parser.VariableToken).Variable
           If Not Variables.Contains(variable) Then
             Display.WrapTextOut("Variable {0} is not defined.", variable)
           Else
             Variables.Remove(variable)
           End If
-        ElseIf TypeOf scanner.Lookahead Is FunctionToken Then
-          Dim func As String = DirectCast(scanner.Lookahead, FunctionToken).Function
+        ElseIf TypeOf scanner.Lookahead Is Parser.FunctionToken Then
+          Dim func As String = DirectCast(scanner.Lookahead, Parser.FunctionToken).Function
           If Not Functions.Contains(func) Then
             Display.WrapTextOut("Function '{0}' is not defined.", func)
           Else

@@ -85,8 +85,9 @@ Friend Class Display
 
 		While stack.Count > 0
             ' Each page shows the window height minus 2 lines, leaving room for the prompt. A
-            ' 25-row window shows 23 lines.
-            For j As Integer = 1 To (Console.WindowHeight - 2)
+            ' 25-row window shows 23 lines. A console of fewer than 3 rows (output that is not a
+            ' terminal, under Mono) gets all lines on one page.
+            For j As Integer = 1 To If(Console.WindowHeight < 3, stack.Count, Console.WindowHeight - 2)
                 If stack.Count = 0 Then Exit While
                 Console.WriteLine(stack.Pop())
             Next

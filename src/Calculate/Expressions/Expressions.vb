@@ -224,7 +224,9 @@ Public Class InfixExpression
 		Stack = New Stack
 		Dim parser As New InfixParser(Expression, Scanner, temp_stack)
 		If Not parser.TryParse() Then
-			[Error] = parser.[Error]
+			' A leftover token that the parser records no error for, such as "=", is reported
+			' where it stands.
+			[Error] = If(parser.[Error], New ParseException(Scanner.Position))
 			ret = Nothing
 			Return False
 		End If

@@ -118,8 +118,9 @@ Public Class Stack
 
 	Private Function ResolveVariable(ByVal [var] As String) As Values
 		If Params.ContainsKey([var]) Then Return Params([var])
-		' A name absent from both dictionaries throws KeyNotFoundException; a name still set to
-		' Nothing yields Nothing.
+		' A name absent from both dictionaries, or still set to Nothing, was never assigned and
+		' throws KeyNotFoundException.
+		If Variables([var]) Is Nothing Then Throw New KeyNotFoundException(String.Format("Variable {0} is not defined.", [var]))
 		Return Variables([var])
 	End Function
 #End Region

@@ -36,7 +36,7 @@ Public Class Values
 #Region " Unary Operators "
 #Region " -x "
 	Public Shared Operator -(ByVal lhs As Values) As Values
-		Return New Values(Map(Of Double, Double)(lhs, AddressOf op_UnaryNegation))
+		Return New Values(Map(Of Double, Double)(lhs, AddressOf Arithmetics.op_UnaryNegation))
 	End Operator
 #End Region
 #End Region
@@ -45,41 +45,41 @@ Public Class Values
 #Region " x + y "
 	Public Shared Operator +(ByVal lhs As Values, ByVal rhs As Values) As Values
 		' ZipWith pairs elements by index: {1, 2} + {10, 20} gives {11, 22}.
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_Addition))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_Addition))
 	End Operator
 #End Region
 #Region " x - y "
 	Public Shared Operator -(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_Subtraction))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_Subtraction))
 	End Operator
 #End Region
 #Region " x * y "
 	Public Shared Operator *(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_Multiply))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_Multiply))
 	End Operator
 #End Region
 #Region " x / y "
 	Public Shared Operator /(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_Division))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_Division))
 	End Operator
 	Public Shared Operator /(ByVal lhs As Double, ByVal rhs As Values) As Values
 		' Lets a plain Double stand on the left of / with a list on the right.
-		Return New Values(MapValueLeft(Of Double, Double, Double)(rhs, lhs, AddressOf op_Division))
+		Return New Values(MapValueLeft(Of Double, Double, Double)(rhs, lhs, AddressOf Arithmetics.op_Division))
 	End Operator
 #End Region
 #Region " x \ y "
 	Public Shared Operator \(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_IntegerDivision))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_IntegerDivision))
 	End Operator
 #End Region
 #Region " x % y "
 	Public Shared Operator Mod(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_Modulus))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_Modulus))
 	End Operator
 #End Region
 #Region " x ^ y "
 	Public Shared Operator ^(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_Exponent))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_Exponent))
 	End Operator
 #End Region
 #End Region
@@ -96,22 +96,22 @@ Public Class Values
 #End Region
 #Region " ~x "
 	Public Shared Operator Not (ByVal lhs As Values) As Values
-		Return New Values(Map(Of Double, Double)(lhs, AddressOf op_OnesComplement))
+		Return New Values(Map(Of Double, Double)(lhs, AddressOf Arithmetics.op_OnesComplement))
 	End Operator
 #End Region
 #Region " x And y "
 	Public Shared Operator And(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_BitwiseAnd))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_BitwiseAnd))
 	End Operator
 #End Region
 #Region " x Or y "
 	Public Shared Operator Or(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_BitwiseOr))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_BitwiseOr))
 	End Operator
 #End Region
 #Region " x Xor y "
 	Public Shared Operator Xor(ByVal lhs As Values, ByVal rhs As Values) As Values
-		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf op_ExclusiveOr))
+		Return New Values(ZipWith(Of Double, Double, Double)(lhs, rhs, AddressOf Arithmetics.op_ExclusiveOr))
 	End Operator
 #End Region
 #End Region

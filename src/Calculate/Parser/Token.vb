@@ -82,4 +82,10 @@ Namespace Calculate.Parser
     Public Class SemicolonToken : Inherits Token : End Class
     Public Class AssignToken : Inherits Token : End Class
 
+    Public Class ErrorToken : Inherits Token
+        Public Sub New(ByVal position As Integer)
+            MyBase.New(New KeyValuePair(Of Integer, Integer)(position, 0))
+        End Sub
+    End Class
+
 End Namespace

@@ -76,6 +76,7 @@ Public Module FirstClassFunctions
     ''' <param name="v">The initial value for accumulator.</param>
     ''' <param name="op">The binary operation</param>
     ''' <returns></returns>
+    <System.Runtime.CompilerServices.Extension()> _
     Public Function FoldLeft(Of A, B)(ByVal l As List(Of B), ByVal v As A, ByVal op As BinaryOperation(Of A, B, A)) As A
         ' Starts from v and combines left to right. With subtraction, {1, 2, 3} and v = 10 give
         ' ((10 - 1) - 2) - 3 = 4. An empty list returns v unchanged.
