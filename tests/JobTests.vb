@@ -35,6 +35,26 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub PrefixModeTakesOperandsInOrder()
+        Dim r() As String = Run(":def pf($a, $b) = $a - $b", ":mode prefix", "/ + ** 2 3 6 7", "- 5 2", "lg 8 2", "pf 10 3", ":mode infix")
+        Assert.Equal("2 3 3 7", String.Join(" ", r(3), r(4), r(5), r(6)))
+    End Sub
+
+    <Fact>
+    Public Sub PostfixModeTakesOperandsInOrder()
+        Dim r() As String = Run(":def qf($a, $b) = $a - $b", ":m o", "2 3 ** 6 + 7 /", "5 2 -", "8 2 lg", "10 3 qf", ":mode sideways", ":m i")
+        Assert.Equal("2 3 3 7", String.Join(" ", r(3), r(4), r(5), r(6)))
+        Assert.Equal("You have entered no valid new mode. Type ':help mode' for more information.", r(7))
+    End Sub
+
+    <Fact>
+    Public Sub UserFunctionSeesGlobalsAsTheyAreNow()
+        Dim r() As String = Run(":assign $k = 2", ":def h($x) = $x * $k", "h(3)", ":assign $k = 10", "h(3)")
+        Assert.Equal("6", r(3))
+        Assert.Equal("30", r(5))
+    End Sub
+
+    <Fact>
     Public Sub PrecisionChangesTheDisplay()
         Dim r() As String = Run(":prec high", "p", ":prec low", "p", ":prec middle")
         Assert.Equal("3.14159265358979", r(2))

@@ -41,9 +41,9 @@ Public Class ParsedExpression
 		' Stack.Execute pops every token, so running the stored stack itself would leave it empty
 		' for the next call.
 		Dim st As Stack = Stack.Clone
-		' The clone shares this dictionary rather than copying it, so values set in Variables are
-		' seen by every execution.
-		st.Variables = Variables
+		' The clone gets a copy of this dictionary, so values set in Variables win, and JoinTo fills
+		' the others with the global values as they are now.
+		st.Variables = New Dictionary(Of String, Values)(Variables)
 		dratenex.Calculate.Variables.JoinTo(st.Variables)
 		Return st.Execute(params)
 	End Function
@@ -292,9 +292,9 @@ Public Class PrefixExpression
 
 	Public Overrides Function TryParse(ByRef ret As ParsedExpression) As Boolean
 		Scanner = New PrefixPostfixScanner(Expression, Start)
-		Stack = New Stack
+		Stack = New Stack With {.RightToLeft = True}
 		' Tokens go straight onto Stack with no reversal, so the rightmost token is on top and
-		' Execute reads prefix input from right to left.
+		' Execute reads prefix input from right to left, taking each operand list leftmost first.
 		While Not TypeOf Scanner.Lookahead Is EndOfStreamToken
 			Select Case True
 				Case TypeOf Scanner.Lookahead Is Parser.OperationToken

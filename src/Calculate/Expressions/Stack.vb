@@ -20,6 +20,11 @@ Public Class Stack
 #End Region
 
 	Public Property Variables As Dictionary(Of String, Values)
+	''' <summary>
+	''' Set for prefix input, which Execute reads from right to left: the operands of an operation
+	''' or function then come off leftmost first.
+	''' </summary>
+	Public Property RightToLeft As Boolean
 #Region " Inherited "
 #Region " Push "
 	''' <summary>
@@ -63,9 +68,9 @@ Public Class Stack
 						Case 2
 							Dim operand2 As Values = temp.Pop()
 							' operand2 was pushed last, so popping it first keeps the left operand
-							' as operand1, as in a - b.
+							' as operand1, as in a - b. Right to left, the left operand comes first.
 							Dim operand1 As Values = temp.Pop()
-							temp.Push(operation.Perform(operand1, operand2))
+							If RightToLeft Then temp.Push(operation.Perform(operand2, operand1)) Else temp.Push(operation.Perform(operand1, operand2))
 						Case 3
 							Dim operand3 As Values = temp.Pop()
 							Dim operand2 As Values = temp.Pop()
@@ -76,12 +81,12 @@ Public Class Stack
 					Dim func As [Function] = CType(current, FunctionToken).Function
 					Dim args As New List(Of Values)
 					' Arguments come off in reverse: for lg(8, 2) the pops give 2 then 8, and
-					' Reverse restores [8, 2]. Popping an empty temp throws
-					' InvalidOperationException.
+					' Reverse restores [8, 2]; right to left they come off in order. Popping an
+					' empty temp throws InvalidOperationException.
 					For i As Integer = 1 To func.ArgumentNumber
 						args.Add(temp.Pop())
 					Next
-					args.Reverse()
+					If Not RightToLeft Then args.Reverse()
 					temp.Push(func.Perform(args.ToArray()))
 				' NumberToken adds nothing to temp; numbers reach the stack as ListToken through
 				' Push(Double).
@@ -106,7 +111,7 @@ Public Class Stack
 		' ToArray lists the top first and the constructor pushes in array order, so reversing
 		' keeps the same token on top. The tokens themselves are shared, not copied.
 		Array.Reverse(tokens)
-		Return New Stack(tokens)
+		Return New Stack(tokens) With {.RightToLeft = RightToLeft}
 	End Function
 	Public Function UntypedClone() As Object Implements ICloneable.Clone
 		Return Clone()
