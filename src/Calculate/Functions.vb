@@ -100,6 +100,12 @@ Public Class Functions
 	Public Shared Function Contains(ByVal name As String) As Boolean
 		Return m.ContainsKey(name)
 	End Function
+	''' <summary>
+	''' The body of the user function; its text is the whole ':def' line.
+	''' </summary>
+	Public Shared Function Expression(ByVal name As String) As ParsedExpression
+		Return UserFunctions(m(name))
+	End Function
 
 	Public Shared Sub Add(ByVal name As String, ByVal [params] As String(), ByVal exp As ParsedExpression)
 		Dim func As New [Function](name, [params], AddressOf ExecFunction)

@@ -19,7 +19,7 @@ Public NotInheritable Partial Class Command
 
   Public Delegate Sub ExecutionHandler(ByVal cmd As String)
   ''' <summary>
-  ''' Nothing for quit, save and load; Execute does nothing for them.
+  ''' Nothing for quit; Execute does nothing for it.
   ''' </summary>
   Private ReadOnly ExecHandler As ExecutionHandler
 
@@ -64,7 +64,7 @@ Public NotInheritable Partial Class Command
       "Saves user variables and functions to a file.", _
       ":save [(<fun1> [, <fun2> ...])] [in <file>]", _
       "", _
-      Nothing)
+      AddressOf SaveDefinitions)
 
   Public Shared ReadOnly Load As New Command( _
       "load", _
@@ -72,7 +72,7 @@ Public NotInheritable Partial Class Command
       "Loads user variables and functions from a file.", _
       ":load [(<fun1> [, <fun2> ...])] [from <file>]", _
       "", _
-      Nothing)
+      AddressOf LoadDefinitions)
 
   Public Shared ReadOnly Inspect As New Command( _
       "inspect", _

@@ -252,6 +252,96 @@ Partial Public NotInheritable Class Command
     End Try
   End Sub
 
+  ''' <summary>
+  ''' Matches ':save' and ':load': an optional list of names in brackets, then the keyword and the
+  ''' file. A name is a function's, or a variable's with its '$'.
+  ''' </summary>
+  Private Shared Function MatchFileCommand(ByVal cmd As String, ByVal keyword As String) As Match
+    Return Regex.Match(cmd, "^:[a-z]+\s*(\(\s*(?<Name>\$?[a-z][a-z0-9]*)(\s*,\s*(?<Name>\$?[a-z][a-z0-9]*))*\s*\))?" + _
+                            "(\s*" + keyword + "\s+(?<File>.+?))?\s*$", _
+                       RegexOptions.IgnoreCase Or RegexOptions.ExplicitCapture)
+  End Function
+
+  Private Shared Function FileOf(ByVal match As Match) As String
+    ' Without a file, the default file in the current folder.
+    If match.Groups("File").Success Then Return match.Groups("File").Value
+    Return "dratenex.sav"
+  End Function
+
+  Private Shared Function NamesOf(ByVal match As Match) As List(Of String)
+    Dim names As New List(Of String)
+    For Each c As Capture In match.Groups("Name").Captures
+      names.Add(c.Value)
+    Next
+    Return names
+  End Function
+
+  ''' <summary>
+  ''' Handles ':save'. Writes one line a function or variable in the calculator's own command
+  ''' syntax, so that ':load' replays it; without a list of names, all of them. The file is
+  ''' replaced.
+  ''' </summary>
+  Private Shared Sub SaveDefinitions(ByVal cmd As String)
+    Dim match As Match = MatchFileCommand(cmd, "in")
+    If Not match.Success Then
+      Display.WrapTextOut("The input was invalid. Type ':help save' for further information.", 79, 0)
+      Return
+    End If
+
+    Dim names As List(Of String) = NamesOf(match)
+    If names.Count = 0 Then
+      Dim func_iter As Dictionary(Of String, [Function]).KeyCollection.Enumerator = Functions.Iterator()
+      While func_iter.MoveNext()
+        names.Add(func_iter.Current)
+      End While
+      Dim var_iter As Dictionary(Of String, Values).KeyCollection.Enumerator = Variables.Iterator()
+      While var_iter.MoveNext()
+        names.Add(var_iter.Current)
+      End While
+    End If
+
+    Dim lines As New List(Of String)
+    For Each name As String In names
+      If name.StartsWith("$") Then
+        If Not Variables.Contains(name) Then
+          Display.WrapTextOut("Variable {0} is not defined.", name)
+          Return
+        End If
+        ' Round-trip form in the invariant culture, so that loading gives the same numbers.
+        lines.Add(String.Format(":assign {0} = {1}", name, String.Join("; ", Variables.Item(name).ConvertAll( _
+            Function(d As Double) d.ToString("R", Globalization.CultureInfo.InvariantCulture)))))
+      ElseIf Not Functions.Contains(name) Then
+        Display.WrapTextOut("Function '{0}' is not defined.", name)
+        Return
+      Else
+        lines.Add(Functions.Expression(name).ToString())
+      End If
+    Next
+    System.IO.File.WriteAllLines(FileOf(match), lines.ToArray())
+  End Sub
+
+  ''' <summary>
+  ''' Handles ':load'. Runs each ':def' and ':assign' line of the file, or only those of the listed
+  ''' names, through the same handlers as typed input; other lines are ignored.
+  ''' </summary>
+  Private Shared Sub LoadDefinitions(ByVal cmd As String)
+    Dim match As Match = MatchFileCommand(cmd, "from")
+    If Not match.Success Then
+      Display.WrapTextOut("The input was invalid. Type ':help load' for further information.", 79, 0)
+      Return
+    End If
+
+    Dim names As List(Of String) = NamesOf(match)
+    For Each line As String In System.IO.File.ReadAllLines(FileOf(match))
+      Dim entry As Match = Regex.Match(line, "^:(?<Command>[a-z]+)\s+(?<Name>\$?[a-z][a-z0-9]*)", RegexOptions.IgnoreCase)
+      Dim c As Command = Nothing
+      If entry.Success AndAlso TryParse(entry.Groups("Command").Value, c) AndAlso (c = Def OrElse c = Assign) AndAlso _
+          (names.Count = 0 OrElse names.Contains(entry.Groups("Name").Value)) Then
+        c.Execute(line)
+      End If
+    Next
+  End Sub
+
   Private Shared Sub DisplayHelp(ByVal cmd As String)
     Dim scanner As New WordScanner(cmd, 0)
     scanner.Match(Of CommandToken)()
