@@ -147,9 +147,11 @@ Partial Public NotInheritable Class Command
     ' The name is stored with its leading "$".
     Dim variable As String = match.Groups("Variable").Value
     ' The whole line is passed along with the offset of the expression, rather than a substring.
-    Variables.Item(variable) = AppMain.Reader.CalculateValues(cmd, _
+    ' A cancelled computation gives Nothing and leaves the variable as it was.
+    Dim value As Values = AppMain.Reader.CalculateValues(cmd, _
                                               match.Groups("Expression").Index, _
                                               AppMain.Reader.ExpressionFormat)
+    If value IsNot Nothing Then Variables.Item(variable) = value
   End Sub
 
   Private Shared Sub DefineFunction(ByVal cmd As String)
