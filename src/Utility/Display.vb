@@ -68,7 +68,7 @@ Friend Class Display
     End Sub
 
     Public Shared Sub LongTextOut(ByVal text As StringWriter)
-        LongTextOut([String].Split(text.ToString, vbCrLf))
+        LongTextOut([String].Split(text.ToString, text.NewLine))
     End Sub
 
 	''' <summary>
