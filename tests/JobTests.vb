@@ -14,17 +14,18 @@ Public Class JobTests
 
     <Fact>
     Public Sub InfixExpressionsListsAndRanges()
-        Dim r() As String = Run("1+2*3", "(2 ** 3 + 6) / 7", "2 .. 1 : -0.2; exp(1); ln(e)")
+        Dim r() As String = Run("1+2*3", "(2 ** 3 + 6) / 7", "2 .. 1 : -0.2; exp(1); ln(e)", "1 .. 2 : 0")
         Assert.Equal("7", r(1))
         Assert.Equal("2", r(2))
         Assert.Equal("2 1.8 1.6 1.4 1.2 1 2.7183 1", r(3))
+        Assert.Equal("Range: step must not be 0.", r(4))
     End Sub
 
     <Fact>
     Public Sub InfixOperatorsSignsAndConstants()
-        Dim r() As String = Run("7 \ 2; 7 % 3; 6 & 3; 6 | 3; 6 ^ 3; 1 << 3; 16 >> 2; 27 ? 3; !5; -2 ** 2; +4; 8 - 3 - 2",
+        Dim r() As String = Run("7 \ 2; 7 % 3; 6 & 3; 6 | 3; 6 ^ 3; 1 << 3; 16 >> 2; 27 ? 3; !5; -2 ** 2; +4; 8 - 3 - 2; 8 / -2 * 4; 2 ** -1 * 4",
                                 "π; ℯ; p * 0; e ** 0")
-        Assert.Equal("3 1 2 7 5 8 4 3 -6 -4 4 3", r(1))
+        Assert.Equal("3 1 2 7 5 8 4 3 -6 -4 4 3 -16 2", r(1))
         Assert.Equal("3.1416 2.7183 0 1", r(2))
     End Sub
 
@@ -120,6 +121,9 @@ Public Class JobTests
         Dim r() As String = Run("1", ":q", "2")
         Assert.Equal(3, r.Length)
         Assert.Equal("", r(2))
+        ' The end of input ends it too.
+        Console.SetIn(New IO.StringReader("1"))
+        Assert.True(Task.Run(AddressOf AppMain.Main).Wait(10000))
     End Sub
 
     <Fact>

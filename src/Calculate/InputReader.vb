@@ -68,12 +68,9 @@ Namespace Calculate
                 ' .. Prompt
                 Write("> ")
                 ' .. Input
-                s = Nothing
-                ' ReadLine returns Nothing when no line is available, so keep asking until a real
-                ' line arrives.
-                Do While s Is Nothing
-                    s = ReadLine()
-                Loop
+                ' ReadLine returns Nothing at the end of input, which ends the program.
+                s = ReadLine()
+                If s Is Nothing Then Exit Do
                 ' .. Tokenize and parse
                 input_scanner = New WordScanner(s, 0)
                 ' A ParseException at position 0 is reported as an invalid command, and one at any

@@ -117,6 +117,9 @@ Namespace Calculate
                     start = values(0)(0)
                     [end] = values(1)(0)
                     [step] = values(2)(0)
+                    ' A zero step would never get past the end.
+                    If [step] = 0 AndAlso start <= [end] Then _
+                        Throw New ArithmeticException("Range: step must not be 0.")
                     For v = start To [end] Step [step]
                         i.Add(v)
                     Next

@@ -271,13 +271,13 @@ Namespace Calculate.Parser
         End Function
 
         ' .. Token -> '(' Expression ')'
-        '   | '+' Term
-        '   | '-' Term
+        '   | '+' Factor
+        '   | '-' Factor
         '   | FunctionName '(' ExpressionList ')'
         '   | NUMBER
         '   | VARIABLE
         Private Function Prod_Token() As Boolean
-            ' A sign applies to a whole Term, so "-2**2" becomes -(2**2) = -4, while "-2+3"
+            ' A sign applies to a whole Factor, so "-2**2" becomes -(2**2) = -4, while "-2*3"
             ' negates only the 2.
             Dim current As Token = Scanner.Lookahead
             Select Case True
@@ -304,7 +304,7 @@ Namespace Calculate.Parser
                         Return SetError("Unexpected binary or ternary operator operator.")
                     ' Consumes the operator whatever its token type.
                     Scanner.Match(Of Token)(current)
-                    If Not Prod_Term() _
+                    If Not Prod_Factor() _
                         Then Return SetError("Missing expression.")
                     Stack.Push(left)
                        ' .. Function

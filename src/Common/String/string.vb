@@ -87,7 +87,9 @@ Friend Module [String]
   ''' <returns>Returns the resulting string.</returns>
   Public Function ReplaceAll(ByVal str As String, ByVal old_value As String, ByVal new_value As String) As String
     ' Repeats until no occurrence remains, so it also catches occurrences that a replacement
-    ' creates. "aaa" with "aa" replaced by "a" becomes "aa", then "a".
+    ' creates. "aaa" with "aa" replaced by "a" becomes "aa", then "a". A new value that holds the
+    ' old one is replaced once, as repeating would never end.
+    If new_value.Contains(old_value) Then Return str.Replace(old_value, new_value)
     Do While str.IndexOf(old_value) > -1
       str = str.Replace(old_value, new_value)
     Loop
