@@ -20,7 +20,7 @@ Namespace Calculate
         ''' public shared field must hold an Operation, or the DirectCast in TryParse fails.
         ''' </summary>
         Public ReadOnly NumberOfOperands As Integer
-        Public Shared ReadOnly Multipy As New Operation("*", 2)
+        Public Shared ReadOnly Multiply As New Operation("*", 2)
         Public Shared ReadOnly Divide As New Operation("/", 2)
         Public Shared ReadOnly IntegerDivide As New Operation("\", 2)
         Public Shared ReadOnly Modulus As New Operation("%", 2)
@@ -81,7 +81,7 @@ Namespace Calculate
                 Case BitwiseXor
                     Return values(0) Xor values(1)
 
-                Case Multipy
+                Case Multiply
                     Return values(0) * values(1)
                 Case Divide
                     Return values(0) / values(1)

@@ -224,7 +224,7 @@ Namespace Calculate.Parser
                 Return True
 
             Select Case lookahead.Operation
-                Case Operation.Multipy, Operation.Divide, _
+                Case Operation.Multiply, Operation.Divide, _
                         Operation.IntegerDivide, _
                         Operation.Modulus, Operation.BitwiseAnd
                     ' .. Match valid operand if possible
