@@ -94,35 +94,35 @@ Public Class Functions
 		' never be resolved.
 		Dim f As [Function] = [Function].KnownFunction(name)
 		If f IsNot Nothing Then Return f
-		If Not m.ContainsKey(name) Then Throw New ArgumentException("The function does not exist.")
-		Return m(name)
+		If Not Store.ContainsKey(name) Then Throw New ArgumentException("The function does not exist.")
+		Return Store(name)
 	End Function
 	Public Shared Function Contains(ByVal name As String) As Boolean
-		Return m.ContainsKey(name)
+		Return Store.ContainsKey(name)
 	End Function
 	''' <summary>
 	''' The body of the user function; its text is the whole ':def' line.
 	''' </summary>
 	Public Shared Function Expression(ByVal name As String) As ParsedExpression
-		Return UserFunctions(m(name))
+		Return UserFunctions(Store(name))
 	End Function
 
 	Public Shared Sub Add(ByVal name As String, ByVal [params] As String(), ByVal exp As ParsedExpression)
 		Dim func As New [Function](name, [params], AddressOf ExecFunction)
 		' Dictionary.Add throws on a duplicate name before UserFunctions is touched, leaving both
 		' maps in step.
-		m.Add(name, func)
+		Store.Add(name, func)
 		UserFunctions.Add(func, exp)
 	End Sub
 	Public Shared Sub Remove(ByVal name As String)
-		If Not m.ContainsKey(name) Then Exit Sub
-		' Uses the Function instance from m as the key, since UserFunctions is keyed by that
+		If Not Store.ContainsKey(name) Then Exit Sub
+		' Uses the Function instance from Store as the key, since UserFunctions is keyed by that
 		' instance.
-		UserFunctions.Remove(m(name))
-		m.Remove(name)
+		UserFunctions.Remove(Store(name))
+		Store.Remove(name)
 	End Sub
 	Public Shared Function Iterator() As Dictionary(Of String, [Function]).KeyCollection.Enumerator
-		Return m.Keys.GetEnumerator
+		Return Store.Keys.GetEnumerator
 	End Function
 
 	Public Shared Function ExecFunction(ByVal sender As [Function], ByVal ParamArray values() As Values) As Values
@@ -137,7 +137,7 @@ Public Class Functions
 		' Parameters override the body's own variables of the same name.
 		Return exp.Execute(params)
 	End Function
-	Private Shared ReadOnly Property m As Dictionary(Of String, [Function])
+	Private Shared ReadOnly Property Store As Dictionary(Of String, [Function])
 		Get
 			Return _functions
 		End Get
