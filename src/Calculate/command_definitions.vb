@@ -198,7 +198,7 @@ Partial Public NotInheritable Class Command
 
       Functions.Add(name, parameters.ToArray(), parsed)
     Catch e As ParseException
-      If e.position = 0 Then
+      If e.Position = 0 Then
         Display.WrapTextOut(e.Message + " Type ':help def' for further information.", 79, 0)
       Else
         Display.WrapTextOut(e.ToString(), 79, 0)

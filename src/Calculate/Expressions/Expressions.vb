@@ -62,7 +62,7 @@ Public Class ParseException
 #Region " Primary Constructor "
 	Public Sub New(ByVal position As Integer, ByVal message As String)
 		MyBase.New(message)
-		Me.position = position
+		Me.Position = position
 	End Sub
 #End Region
 #Region " Redirected Constructors "
@@ -71,7 +71,7 @@ Public Class ParseException
 	End Sub
 #End Region
 
-	Public Property position As Integer
+	Public Property Position As Integer
 		Get
 			Return _position
 		End Get
@@ -85,7 +85,7 @@ Public Class ParseException
 	''' </summary>
 	Public Overrides Function ToString() As String
 		Dim s As String = "  "
-		For i As Integer = 1 To position
+		For i As Integer = 1 To Position
 			s &= " "
 		Next
 		s &= "^"
