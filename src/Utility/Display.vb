@@ -39,12 +39,12 @@ Friend Class Display
 
         Dim l As String = New String(" "c, indent)
 
-        Dim stack As New Generic.List(Of String)
+        Dim lines As New Generic.List(Of String)
         For Each t As String In ls
-            stack.Add(l & t)
+            lines.Add(l & t)
         Next
 
-        LongTextOut(stack.ToArray)
+        LongTextOut(lines.ToArray)
 
     End Sub
 
